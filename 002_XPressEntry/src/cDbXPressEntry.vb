@@ -62,7 +62,7 @@ Public Class cXPEUserAuthentication
                 fau.iAuthAttempts += 1 'inc our failed attempts
                 fau.UpdateAccessTime()
                 If fau.iAuthAttempts > 20 Then 'more than 20 failed attempts at accessing? we have a problem
-                    logIt.Invoke("Auth Failed more than 20 times:" & userName, LOG_TYPE.ERR, LOG_SOURCE.SERVICE)
+                    logIt.Invoke("Auth Failed more than 20 times:" & userName, LOG_TYPE.ERROR, LOG_SOURCE.SERVICE)
                     bTooManyAttempts = True
                     bKnowPassAlready = False
                 End If
@@ -111,12 +111,20 @@ Public Class cXPEUserAuthentication
         End Try
 
         If Not bGoodPass Then
-            logIt.Invoke("Error Logging in User: " & userName & " ", LOG_TYPE.ERR, LOG_SOURCE.SERVICE)
-            Dim ex As New System.ServiceModel.Web.WebFaultException(Net.HttpStatusCode.Unauthorized)
-            ex.Data.Add("HttpStatusCode", ex.StatusCode)
-            Throw ex
+            logIt.Invoke("Error Logging in User: " & userName & " ", LOG_TYPE.ERROR, LOG_SOURCE.SERVICE)
+            Throw UnauthorizedFault()
         End If
     End Sub
+
+    ''' <summary>
+    ''' Kept out of Validate so that Validate still compiles where the runtime lacks
+    ''' WebFaultException (Mono 6.8): there, only a refused login fails, with a TypeLoadException.
+    ''' </summary>
+    Private Shared Function UnauthorizedFault() As Exception
+        Dim ex As New System.ServiceModel.Web.WebFaultException(Net.HttpStatusCode.Unauthorized)
+        ex.Data.Add("HttpStatusCode", ex.StatusCode)
+        Return ex
+    End Function
 
     Private Class AuthenticatedUser
         Public ReadOnly Username As String
