@@ -14,7 +14,7 @@ Public Class XPressEntrySDKServiceInterface
     Implements IXPressEntrySDK,
                IXPressEntrySDKCallbacks
     Private _XPressEntrySDKClient As XPressEntrySDKClient = Nothing
-    Private m_iConnectionInterval As Integer = 5000
+    Private m_iConnectionInterval As Integer = 2000
     Private m_sClientName As String = ""
     Private m_sServiceHostName As String = "localhost"
     Private _username As String = ""
@@ -28,9 +28,9 @@ Public Class XPressEntrySDKServiceInterface
         End Get
         Set(value As Integer)
             If m_iConnectionInterval <> value Then
+                m_iConnectionInterval = value
                 CreateTimer()
             End If
-            m_iConnectionInterval = value
         End Set
     End Property
     ReadOnly Property Subscribed As Boolean
@@ -103,7 +103,6 @@ Public Class XPressEntrySDKServiceInterface
 
     Private tmrServiceStatus As System.Threading.Timer
     Private Sub CreateTimer()
-        m_iConnectionInterval = 2000
         If tmrServiceStatus IsNot Nothing Then
             tmrServiceStatus.Change(Timeout.Infinite, Timeout.Infinite)
         End If
@@ -228,6 +227,8 @@ Public Class XPressEntrySDKServiceInterface
 
             If _XPressEntrySDKClient.State <> CommunicationState.Opened Then
                 _XPressEntrySDKClient.Open()
+                _XPressEntrySDKClient.SubscribeClient(m_sClientName)
+                m_bSubscribed = True
             End If
         End If
 
