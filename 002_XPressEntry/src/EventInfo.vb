@@ -89,7 +89,7 @@ Public Class EventInfo
                 sDisplay.Append("Denied ")
             End If
         ElseIf bMuster Then
-            sDisplay.Append("Logout: ")
+            sDisplay.Append("Muster: ")
         ElseIf bCredentialError Then
             ' Credential errors and other messages leave out the badge and user details.
             sDisplay.Append("Credential Error ")
@@ -100,7 +100,7 @@ Public Class EventInfo
         End If
         sDisplay.Append("Reader " & sReader)
         If bUserDetails Then
-            sDisplay.Append("Badge " & sBadgeNo & " User ID: " & CStr(iUserID))
+            sDisplay.Append(" Badge " & sBadgeNo & " User ID: " & CStr(iUserID))
         End If
         Return sDisplay.ToString
     End Function

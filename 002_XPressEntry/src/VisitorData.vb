@@ -63,7 +63,7 @@ Public Class VisitorData
                 picture.picture = CType(drAct.Item("picture"), Byte())
                 If drAct.Item("thumbnail") IsNot DBNull.Value Then picture.thumbnail = CType(drAct.Item("thumbnail"), Byte())
                 If drAct.Item("tiny") IsNot DBNull.Value Then picture.tiny = CType(drAct.Item("tiny"), Byte())
-                picture_id = CType(drAct.Item("id"), Integer)
+                picture_id = CType(drAct.Item("id1"), Integer)
                 ' Columns both tables share come back a second time with a 1 suffix, so id1,
                 ' external_id1 and external_data1 belong to the pictures row.
                 picture.id = CType(drAct.Item("id1"), Integer)
