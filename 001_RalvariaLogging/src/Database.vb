@@ -57,17 +57,11 @@ Public Class Database
     End Function
 
     ''' <summary>
-    ''' Runs on conn and trans when conn is given; otherwise on a connection of its own, made from
-    ''' sConnString, that it closes again. On an error, sErr gets the message and Nothing is
-    ''' returned.
+    ''' Runs on the connection and transaction it is given. On an error, sErr gets the message and
+    ''' Nothing is returned.
     ''' </summary>
     Public Function ExecuteScalarQuery(ByVal sSQL As String, ByVal sConnString As String, ByVal conn As DbConnection, ByVal trans As DbTransaction, ByRef sErr As String) As Object
-        Dim bOwnConn As Boolean = conn Is Nothing
         Try
-            If bOwnConn Then
-                conn = CreateDbConnection(sConnString)
-                conn.Open()
-            End If
             Using cmd As DbCommand = NewDbCommand(sSQL, conn)
                 cmd.Transaction = trans
                 Return cmd.ExecuteScalar()
@@ -75,8 +69,6 @@ Public Class Database
         Catch ex As Exception
             sErr = ex.Message
             Return Nothing
-        Finally
-            If bOwnConn AndAlso conn IsNot Nothing Then conn.Close()
         End Try
     End Function
 
