@@ -18,28 +18,28 @@ Public Class TestDb
     ''' Runs sSQL with its values bound to @p0, @p1, ...; returns the last inserted row id.
     ''' </summary>
     Public Function Exec(ByVal sSQL As String, ParamArray oValues() As Object) As Long
-        Using conn As New SQLiteConnection(sConnString)
-            conn.Open()
-            Using cmd As New SQLiteCommand(sSQL, conn)
-                For i = 0 To oValues.Length - 1
-                    cmd.Parameters.AddWithValue("@p" & i, oValues(i))
-                Next
-                cmd.ExecuteNonQuery()
-                Return conn.LastInsertRowId
-            End Using
-        End Using
+        Return Run(sSQL, oValues, Function(cmd)
+                                      cmd.ExecuteNonQuery()
+                                      Return cmd.Connection.LastInsertRowId
+                                  End Function)
     End Function
 
     Public Function Query(ByVal sSQL As String, ParamArray oValues() As Object) As DataTable
+        Return Run(sSQL, oValues, Function(cmd)
+                                      Dim dt As New DataTable
+                                      dt.Load(cmd.ExecuteReader())
+                                      Return dt
+                                  End Function)
+    End Function
+
+    Private Function Run(Of T)(ByVal sSQL As String, ByVal oValues() As Object, ByVal fnRun As Func(Of SQLiteCommand, T)) As T
         Using conn As New SQLiteConnection(sConnString)
             conn.Open()
             Using cmd As New SQLiteCommand(sSQL, conn)
                 For i = 0 To oValues.Length - 1
                     cmd.Parameters.AddWithValue("@p" & i, oValues(i))
                 Next
-                Dim dt As New DataTable
-                dt.Load(cmd.ExecuteReader())
-                Return dt
+                Return fnRun(cmd)
             End Using
         End Using
     End Function
