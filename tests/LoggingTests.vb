@@ -34,6 +34,21 @@ Public Class LoggingTests
     End Sub
 
     <Fact>
+    Public Sub AnEntryThatCannotBeStoredHoldsBackNoOtherEntry()
+        Dim db As New TestDb(False)
+        db.Exec(IO.File.ReadAllText(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "schema.sql")).Replace("    data TEXT,", "    data TEXT CHECK (length(data) <= 60),"))
+        Dim sTag = Guid.NewGuid().ToString("N")
+        Logging.AddToDatabaseLog("before " & sTag, LOG_TYPE.INFO, LOG_SOURCE.SERVICE)
+        Logging.AddToDatabaseLog("too long " & sTag & New String("x"c, 30), LOG_TYPE.ERROR, LOG_SOURCE.SERVICE)
+        Logging.AddToDatabaseLog("after " & sTag, LOG_TYPE.INFO, LOG_SOURCE.SERVICE)
+        Logging.LogQueueHandler.SetLogProcessedHandler(AddressOf Received, New Database(db.sConnString, "System.Data.SQLite"), db.sDir)
+
+        Assert.True(TestDb.WaitFor(Function() lstReceived.Any(Function(le) le.sMsg = "after " & sTag)))
+        Assert.Equal({"before " & sTag, "after " & sTag}, lstReceived.Where(Function(le) le.sMsg.Contains(sTag)).Select(Function(le) le.sMsg))
+        Assert.Equal({"before " & sTag, "after " & sTag}, db.Query("SELECT data FROM server_logs ORDER BY id").Rows.Cast(Of DataRow).Select(Function(r) r("data").ToString()))
+    End Sub
+
+    <Fact>
     Public Sub AFailedInsertGoesToTheFileLogAndTheEntryIsWrittenOnceTheTableIsThere()
         Dim db As New TestDb(False)
         Dim sTag = Guid.NewGuid().ToString("N")

@@ -68,9 +68,9 @@ Public Class LoginTests
         ' The NT id with the SID as password.
         auth.Validate("CORP\guard3", "S-1-5-21-42")
         Assert.Equal("Doe, John Q", auth.GetLoginInfo("CORP\guard3").GetName())
-        ' Without a connection string nothing is checked.
+        ' Without a connection string no login can be checked, so none passes.
         Dim authNoDb As New cXPEUserAuthentication(TimeSpan.FromMinutes(5), Sub(sMsg, iType, iSource) lstLogged.Add(sMsg), "", "SQLite")
-        authNoDb.Validate("nobody", "anything")
+        AssertRefused(Sub() authNoDb.Validate("nobody", "anything"))
     End Sub
 
     <Fact>
@@ -92,15 +92,23 @@ Public Class LoginTests
     End Sub
 
     <Fact>
-    Public Sub MoreThanTwentyFailedAttemptsRefuseEvenTheRightPassword()
+    Public Sub MoreThanTwentyFailedAttemptsRefuseTheRightPasswordUntilTheirTimeIsOver()
         AddUser("tries1", "s3cret", 1)
-        Dim auth = NewValidator()
+        AddUser("tries2", "s3cret", 1)
+        Dim auth = NewValidator(TimeSpan.FromSeconds(3))
+        auth.Validate("tries2", "s3cret")
         For i = 1 To 21
             AssertRefused(Sub() auth.Validate("tries1", "wrong"))
+            AssertRefused(Sub() auth.Validate("tries2", "wrong"))
         Next
 
         AssertRefused(Sub() auth.Validate("tries1", "s3cret"))
         Assert.Contains("ERROR: Auth Failed more than 20 times:tries1", lstLogged)
+        ' A login still cached with the right password clears the failed attempts.
+        auth.Validate("tries2", "s3cret")
+        AssertRefused(Sub() auth.Validate("tries1", "s3cret"))
+        Threading.Thread.Sleep(3100)
+        auth.Validate("tries1", "s3cret")
     End Sub
 
     <Fact>

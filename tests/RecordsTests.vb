@@ -37,6 +37,22 @@ Public Class RecordsTests
         Assert.Equal({"John", "-1", "-1", "True", "Doe, John"}, {john.first_name, CStr(john.company_id), CStr(john.role_id), CStr(john.active), john.full_name()})
         Assert.Equal({"4", "False", "Lee, Ann Q."}, {CStr(ann.company_id), CStr(ann.active), ann.full_name()})
 
+        Dim dtBadge As New DataTable
+        For Each sCol In {"id", "external_id", "external_data", "badge_no", "badge_type_id", "user_id", "activation_date", "expiration_date", "invalid", "external_data_2"}
+            dtBadge.Columns.Add(sCol)
+        Next
+        dtBadge.Rows.Add(1, DBNull.Value, DBNull.Value, "77", 2, 5, DBNull.Value, "2027-03-04 05:06:07")
+        Dim badge As New BadgeData(dtBadge.Rows(0))
+        Assert.Equal({"77", "5", "1970-01-01 00:00:00", "2027-03-04 05:06:07"}, {badge.badge_no, CStr(badge.user_id), badge.activation_date.ToString("yyyy-MM-dd HH:mm:ss"), badge.expiration_date.ToString("yyyy-MM-dd HH:mm:ss")})
+
+        Dim dtCompany As New DataTable
+        For Each sCol In {"id", "external_id", "external_data", "name", "address", "city", "state", "zip", "telephone", "fax", "notes"}
+            dtCompany.Columns.Add(sCol)
+        Next
+        dtCompany.Rows.Add(4, DBNull.Value, DBNull.Value, "Acme", "1 Main St", "Springfield", "IL", "62701", "555-0100", DBNull.Value, "gate B")
+        Dim company As New CompanyData(dtCompany.Rows(0))
+        Assert.Equal({"Acme", "1 Main St", "Springfield", "IL", "62701", "555-0100", "", "gate B"}, {company.name, company.address, company.city, company.state, company.zip, company.telephone, company.fax, company.notes})
+
         Dim dtZone As New DataTable
         For Each sCol In {"id", "external_id", "external_data", "name", "description", "zone_outside", "is_muster_point", "is_hazard_area"}
             dtZone.Columns.Add(sCol)
@@ -79,6 +95,9 @@ Public Class RecordsTests
     <Fact>
     Public Sub TypesMapToAndFromDbTypesAndSqlDbTypes()
         Assert.Equal(DbType.Int32, TypeConvertor.ToDbType(GetType(Integer)))
+        Assert.Equal({DbType.Byte, DbType.Double}, {TypeConvertor.ToDbType(GetType(Byte)), TypeConvertor.ToDbType(GetType(Double))})
+        Assert.Equal(GetType(Double), TypeConvertor.ToNetType(DbType.Double))
+        Assert.Equal({SqlDbType.TinyInt, SqlDbType.Float}, {TypeConvertor.ToSqlServerDbType(GetType(Byte)), TypeConvertor.ToSqlServerFromDbType(DbType.Double)})
         Assert.Equal(GetType(Date), TypeConvertor.ToNetType(DbType.Date))
         Assert.Equal(GetType(Object), TypeConvertor.ToNetType(DbType.Object))
         Assert.Equal(SqlDbType.NVarChar, TypeConvertor.ToSqlServerDbType(GetType(String)))
@@ -95,6 +114,9 @@ Public Class RecordsTests
             Assert.Equal("SELECT TOP 10 first_name + ' ' + last_name FROM users", db.NewDbCommand("SELECT first_name || ' ' || last_name FROM users LIMIT 10", conn).CommandText)
             Assert.Equal("SELECT ISNULL(a, 0), GETUTCDATE() FROM t", db.NewDbCommand("SELECT IFNULL(a, 0), NOW() FROM t", conn).CommandText)
             Assert.Equal("SELECT CONVERT(varchar, t.updated_at, 120) FROM t", db.NewDbCommand("SELECT datetime(t.updated_at, 'localtime') FROM t", conn).CommandText)
+            Assert.Equal("SELECT GETDATE(), GETDATE() FROM t", db.NewDbCommand("SELECT datetime('now'), datetime('now', 'localtime') FROM t", conn).CommandText)
+            Assert.Equal("UPDATE t SET a = 1 LIMIT 5", db.NewDbCommand("UPDATE t SET a = 1 LIMIT 5", conn).CommandText)
+            Assert.Equal("SELECT TOP 20000 a FROM t", db.NewDbCommand("SELECT a FROM t LIMIT 100000, 20000", conn).CommandText.Trim())
         Next
         Dim dbLite As New cDb("", "System.Data.SQLite")
         Assert.Equal("SELECT IFNULL(a, 0) FROM t LIMIT 10", dbLite.NewDbCommand("SELECT IFNULL(a, 0) FROM t LIMIT 10", New SQLiteConnection()).CommandText)

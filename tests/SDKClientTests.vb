@@ -25,6 +25,13 @@ Public Class SDKClientTests
     End Sub
 
     <Fact>
+    Public Sub TheServiceContractOffersBothDeletes()
+        Dim lstNames = ServiceModel.Description.ContractDescription.GetContract(GetType(IXPressEntrySDK)).Operations.Select(Function(op) op.Name).ToList()
+        Assert.Contains("DeleteDataObject", lstNames)
+        Assert.Contains("DeleteDataObjectByExternalID", lstNames)
+    End Sub
+
+    <Fact>
     Public Sub RecordsCrossTheWireAsBaseDataAndComeBackAsTheirOwnTypes()
         Dim user As New UserData With {.id = 5, .first_name = "John", .last_name = "Doe", .active = True, .start_date = #2026-03-01#}
         Dim badge As New BadgeData With {.id = 7, .badge_no = "0042", .user_id = 5, .invalid = "no"}

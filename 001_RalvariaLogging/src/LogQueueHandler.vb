@@ -118,8 +118,8 @@ Public Module Logging
                 trans = conn.BeginTransaction()
 
                 Dim i = 0
-                ' The batch stops at the first failed insert. That entry stays at the head of
-                ' the queue and the whole transaction is rolled back.
+                ' The batch stops at the first failed insert. That entry moves to the back of
+                ' the queue, and the entries stored before it are committed.
                 While i < iCount AndAlso bCommit
                     Dim le As LogEntry = Nothing
                     If Not logQueue.TryPeek(le) Then
@@ -129,16 +129,16 @@ Public Module Logging
                     Else
                         bCommit = ProcessLogQueueMessage(le, conn, trans)
                         If bCommit Then
-                            ' The entry is only peeked before the insert, so a failed insert
-                            ' leaves it queued. The spin below removes that same entry,
+                            ' The entry is only peeked before the insert, so a failed file log
+                            ' write leaves it queued. The spin below removes that same entry,
                             ' because nothing else dequeues.
                             lst.Add(le)
-                            'Only dequeue if successully
-                            'added
-                            While Not logQueue.TryDequeue(le)
-                                'Do nothing intentionally
-                            End While
                         End If
+                        While Not logQueue.TryDequeue(le)
+                            'Do nothing intentionally
+                        End While
+                        'A failed insert is already in the file log; it is tried again after the later entries
+                        If Not bCommit Then logQueue.Enqueue(le)
                     End If
 
                     i += 1
@@ -146,11 +146,12 @@ Public Module Logging
             Catch ex As Exception
                 bCommit = False
             Finally
-                ' Errors from Commit or Rollback are swallowed so that the connection is still
-                ' closed and bProcessing is still cleared.
+                ' Errors from Commit or Rollback are caught so that the connection is still
+                ' closed and bProcessing is still cleared. A failed commit stored nothing, so its
+                ' entries are queued again and not handed on.
                 If Not trans Is Nothing Then
                     Try
-                        If bCommit Then
+                        If lst.Count > 0 Then
                             trans.Commit()
                         Else
                             trans.Rollback()
@@ -158,7 +159,8 @@ Public Module Logging
                         trans.Dispose()
                         trans = Nothing
                     Catch ex As Exception
-
+                        lst.ForEach(AddressOf logQueue.Enqueue)
+                        lst.Clear()
                     End Try
                 End If
                 If conn IsNot Nothing Then
@@ -226,8 +228,8 @@ Public Module Logging
 
                 Dim sMsg As String = "Error adding to log file:" + ex.Message.ToString + vbCrLf + LogEntry.GetLogSourceName(le.iSource) + " " + LogEntry.GetLogTypeName(le.iType) + vbCrLf + le.sMsg
                 ' AddToFileLog rethrows its own failures. A failed file write therefore
-                ' escapes this Catch and reaches the caller's Catch, which rolls back the
-                ' batch.
+                ' escapes this Catch and reaches the caller's Catch, which ends the batch
+                ' with the entry still at the head of the queue.
                 AddToFileLog(sMsg, sTmpFile, sTmpDir, sTmpErr, boolDebugPrint, bAddDirDepth, sDateForm)
                 bRet = False
             End Try
@@ -266,10 +268,11 @@ Public Module Logging
                 If sFile = "" Then sFile = "LOG" + "-" + Format(Now(), "yyyy-MM-dd") + ".txt"
 
                 ' True opens the file for appending and creates it if it does not exist.
-                Dim sLogFile As System.IO.StreamWriter = New System.IO.StreamWriter(sDir + sFile, True)
+                Using sLogFile As System.IO.StreamWriter = New System.IO.StreamWriter(sDir + sFile, True)
 
-                sLogFile.WriteLine((Format(Now(), "yyyy-MM-dd.HH:mm:ss") + ": " + sMsg))
-                sLogFile.Close()
+                    sLogFile.WriteLine((Format(Now(), "yyyy-MM-dd.HH:mm:ss") + ": " + sMsg))
+                    sLogFile.Close()
+                End Using
                 AddToFileLog = True
             Catch ex As Exception
                 sErr = ex.Message

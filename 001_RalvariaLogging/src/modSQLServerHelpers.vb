@@ -17,17 +17,17 @@ Friend Module modSQLServerHelpers
         sSQL = sSqliteQuery.ToLower
         If sSQL.Contains("offset") Then
             'SQLSERVER can't handle an OFFSET without an LIMIT, so ignore it here
-            sSqliteQuery = System.Text.RegularExpressions.Regex.Replace(sSqliteQuery, "\bOFFSET\s+\d{1,4}\s*", "", RegexOptions.IgnoreCase Or RegexOptions.ExplicitCapture)
+            sSqliteQuery = System.Text.RegularExpressions.Regex.Replace(sSqliteQuery, "\bOFFSET\s+\d{1,6}\s*", "", RegexOptions.IgnoreCase Or RegexOptions.ExplicitCapture)
             sSQL = sSqliteQuery.ToLower
         End If
         If sSQL.Contains("limit") Then
             'SQLServer can't handle LIMIT, convert it to TOP, but it must be at the beginning
-            sSqliteQuery = System.Text.RegularExpressions.Regex.Replace(sSqliteQuery, "SELECT (?<AFTERSELECT>[^()]+ FROM [^()]+) LIMIT\s+(?<LIMIT>\d{1,4})", "SELECT TOP ${LIMIT} ${AFTERSELECT}", RegexOptions.IgnoreCase Or RegexOptions.ExplicitCapture)
+            sSqliteQuery = System.Text.RegularExpressions.Regex.Replace(sSqliteQuery, "SELECT (?<AFTERSELECT>[^()]+ FROM [^()]+) LIMIT\s+(?<LIMIT>\d{1,6})", "SELECT TOP ${LIMIT} ${AFTERSELECT}", RegexOptions.IgnoreCase Or RegexOptions.ExplicitCapture)
             sSQL = sSqliteQuery.ToLower
             ' The rewrite above skips queries with parentheses between SELECT and LIMIT. This
             ' catches those that still end in LIMIT n and do not already start with SELECT TOP.
-            If System.Text.RegularExpressions.Regex.IsMatch(sSQL, "limit\s+\d{1,4}\s*$") AndAlso Not System.Text.RegularExpressions.Regex.IsMatch(sSQL, "^select\s+top\s+\d{1,4}") Then
-                sSqliteQuery = System.Text.RegularExpressions.Regex.Replace(sSqliteQuery, "SELECT\s+(?<AFTERSELECT>.+)\s+LIMIT\s+(?<LIMIT>\d{1,4})\s*$", "SELECT TOP ${LIMIT} ${AFTERSELECT}", RegexOptions.IgnoreCase Or RegexOptions.ExplicitCapture).Replace(sSqliteQuery, "").Replace(sSqliteQuery, "")
+            If System.Text.RegularExpressions.Regex.IsMatch(sSQL, "limit\s+\d{1,6}\s*$") AndAlso Not System.Text.RegularExpressions.Regex.IsMatch(sSQL, "^select\s+top\s+\d{1,6}") Then
+                sSqliteQuery = System.Text.RegularExpressions.Regex.Replace(sSqliteQuery, "SELECT\s+(?<AFTERSELECT>.+)\s+LIMIT\s+(?<LIMIT>\d{1,6})\s*$", "SELECT TOP ${LIMIT} ${AFTERSELECT}", RegexOptions.IgnoreCase Or RegexOptions.ExplicitCapture)
                 sSQL = sSqliteQuery.ToLower
             End If
         End If
@@ -50,9 +50,9 @@ Friend Module modSQLServerHelpers
             sSqliteQuery = System.Text.RegularExpressions.Regex.Replace(sSqliteQuery, "\bAS\s+User,", " AS [User],", RegexOptions.IgnoreCase Or RegexOptions.ExplicitCapture)
             sSQL = sSqliteQuery.ToLower
         End If
-        If sSQL.Contains("localtime") Then
-            'SQLITE use of datetime('now') is used commonly in Xpress' SQLite database. For SQL Server, this is GETDATE()
-            sSqliteQuery = System.Text.RegularExpressions.Regex.Replace(sSqliteQuery, "\bdatetime\s*\(\s*'now'\)", "GETDATE()", RegexOptions.IgnoreCase Or RegexOptions.ExplicitCapture)
+        If sSQL.Contains("'now'") Then
+            'SQLITE use of datetime('now') or datetime('now', 'localtime') is used commonly in Xpress' SQLite database. For SQL Server, this is GETDATE()
+            sSqliteQuery = System.Text.RegularExpressions.Regex.Replace(sSqliteQuery, "\bdatetime\s*\(\s*'now'\s*(,\s*'localtime'\s*)?\)", "GETDATE()", RegexOptions.IgnoreCase Or RegexOptions.ExplicitCapture)
             sSQL = sSqliteQuery.ToLower
         End If
         ' Case-sensitive: only upper-case NOW() is replaced.

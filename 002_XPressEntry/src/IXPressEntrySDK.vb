@@ -74,6 +74,7 @@ Public Interface IXPressEntrySDK
     ''' <param name="sExternalID">a unique string that is the external matching ID for the object</param>
     ''' <param name="sErr"></param>
     ''' <returns></returns>
+    <OperationContract(Name:="DeleteDataObjectByExternalID")>
     Function DeleteDataObject(ByVal XPEType As XPEDataTypes, ByVal sExternalID As String, ByRef sErr As String) As Boolean
 
     'delete by xps id
@@ -84,6 +85,7 @@ Public Interface IXPressEntrySDK
     ''' <param name="iXPressEntryID">Internal XPressEntryID of the object</param>
     ''' <param name="sErr"></param>
     ''' <returns></returns>
+    <OperationContract()>
     Function DeleteDataObject(ByVal XPEType As XPEDataTypes, ByVal iXPressEntryID As Integer, ByRef sErr As String) As Boolean
 #End Region
 

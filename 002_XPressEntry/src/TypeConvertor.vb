@@ -43,7 +43,7 @@ Public NotInheritable Class TypeConvertor
         ' listed twice, the earlier entry wins.
         Dim entry As New DbTypeMapEntry(GetType(Boolean), DbType.Boolean)
         _DbTypeList.Add(entry)
-        entry = New DbTypeMapEntry(GetType(Byte), DbType.Double)
+        entry = New DbTypeMapEntry(GetType(Byte), DbType.Byte)
         _DbTypeList.Add(entry)
         entry = New DbTypeMapEntry(GetType(Byte()), DbType.Binary)
         _DbTypeList.Add(entry)
@@ -77,7 +77,7 @@ Public NotInheritable Class TypeConvertor
         ' SQL server specific types
         Dim dbEntry As New SQLToDbTypeMapEntry(GetType(Boolean), SqlDbType.Bit)
         _SQLServerDbTypeList.Add(dbEntry)
-        dbEntry = New SQLToDbTypeMapEntry(GetType(Byte), SqlDbType.Char)
+        dbEntry = New SQLToDbTypeMapEntry(GetType(Byte), SqlDbType.TinyInt)
         _SQLServerDbTypeList.Add(dbEntry)
         dbEntry = New SQLToDbTypeMapEntry(GetType(Byte()), SqlDbType.Binary)
         _SQLServerDbTypeList.Add(dbEntry)

@@ -36,7 +36,7 @@ Public Class cXPEUserAuthentication
 
     Public Overrides Sub Validate(userName As String, password As String)
         If Nothing Is m_db OrElse String.IsNullOrEmpty(m_db.ConnectionString()) Then
-            Return
+            Throw UnauthorizedFault() 'no database to check the login against
         End If
 
         Dim bGoodPass As Boolean = True
@@ -57,6 +57,10 @@ Public Class cXPEUserAuthentication
             End If
 
             Dim UserrRole As LoggedInUserRoleData
+            If lstFailedAuths.ContainsKey(userName) AndAlso Not lstFailedAuths(userName).StillValid() Then
+                Dim fau As AuthenticatedUser = Nothing 'the failed attempts are old, start counting again
+                lstFailedAuths.TryRemove(userName, fau)
+            End If
             If lstFailedAuths.ContainsKey(userName) Then
                 Dim fau As AuthenticatedUser = lstFailedAuths(userName)
                 fau.iAuthAttempts += 1 'inc our failed attempts
@@ -64,7 +68,6 @@ Public Class cXPEUserAuthentication
                 If fau.iAuthAttempts > 20 Then 'more than 20 failed attempts at accessing? we have a problem
                     logIt.Invoke("Auth Failed more than 20 times:" & userName, LOG_TYPE.ERROR, LOG_SOURCE.SERVICE)
                     bTooManyAttempts = True
-                    bKnowPassAlready = False
                 End If
             End If
             'were not defined, and we need to define them
@@ -81,8 +84,6 @@ Public Class cXPEUserAuthentication
                     bGoodPass = False 'were failing auth
                     If Not lstFailedAuths.ContainsKey(userName) Then 'new failed authicated user
                         lstFailedAuths(userName) = New AuthenticatedUser(userName, password, Nothing, m_tsTimeForLoginsToBeCached)
-                    Else
-                        lstFailedAuths(userName).iAuthAttempts += 1 'inc our failed attempts
                     End If
                 Else
                     If lstFailedAuths.ContainsKey(userName) Then
@@ -102,8 +103,6 @@ Public Class cXPEUserAuthentication
                 bGoodPass = False 'were failing auth
                 If Not lstFailedAuths.ContainsKey(userName) Then 'new failed authicated user
                     lstFailedAuths(userName) = New AuthenticatedUser(userName, password, Nothing, m_tsTimeForLoginsToBeCached)
-                Else
-                    lstFailedAuths(userName).iAuthAttempts += 1 'inc our failed attempts
                 End If
             End If
         Catch ex As Exception

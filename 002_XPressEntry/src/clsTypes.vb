@@ -95,9 +95,9 @@ Public Class BadgeData
         badge_no = NullToString(dr.Item("badge_no"), "")
         badge_type_id = NullToInteger(dr.Item("badge_type_id"), -1)
         user_id = NullToInteger(dr.Item("user_id"), -1)
-        ' The string is converted to Date on assignment, so the column text must parse as a date.
-        activation_date = NullToString(dr.Item("activation_date"), "") ' yyyy-MM-dd HH:mm:ss.ffftz
-        expiration_date = NullToString(dr.Item("expiration_date"), "") ' yyyy-MM-dd HH:mm:ss.ffftz
+        ' A NULL date, or text that does not parse as a date, becomes 1970-01-01.
+        activation_date = NullToDate(dr.Item("activation_date")) ' yyyy-MM-dd HH:mm:ss.ffftz
+        expiration_date = NullToDate(dr.Item("expiration_date")) ' yyyy-MM-dd HH:mm:ss.ffftz
         invalid = NullToString(dr.Item("invalid"), "")
         external_data_2 = NullToString(dr.Item("external_data_2"), "")
     End Sub
@@ -185,6 +185,13 @@ Public Class CompanyData
     Public Overrides Sub Fill(dr As DataRow)
         MyBase.Fill(dr)
         name = NullToString(dr.Item("name"), "")
+        address = NullToString(dr.Item("address"), "")
+        city = NullToString(dr.Item("city"), "")
+        state = NullToString(dr.Item("state"), "")
+        zip = NullToString(dr.Item("zip"), "")
+        telephone = NullToString(dr.Item("telephone"), "")
+        fax = NullToString(dr.Item("fax"), "")
+        notes = NullToString(dr.Item("notes"), "")
 
     End Sub
 

@@ -50,7 +50,7 @@ Public Module modGeneral
             t = txt.Text.Substring(x, 1)
             If (Not sAllow.Contains(t)) Then
                 s = s.Replace(t, String.Empty)
-                removedChars = 1
+                If x < m Then removedChars += 1
             End If
         Next
 
@@ -161,9 +161,10 @@ Public Module modGeneral
             If sFile = "" Then
                 sFile = "LOG-" & Format(Now, "yyyy-MM-dd") & ".txt"
             End If
-            Dim sr As New StreamWriter(sDir + sFile, True)
-            sr.WriteLine(sMsg)
-            sr.Close()
+            Using sr As New StreamWriter(sDir + sFile, True)
+                sr.WriteLine(sMsg)
+                sr.Close()
+            End Using
             Return True
         Catch ex As Exception
             sErr = ex.Message
@@ -175,7 +176,7 @@ Public Module modGeneral
         Dim sExMsg As New StringBuilder
         Try
             sExMsg.AppendLine("--------------------------------------------")
-            sExMsg.AppendLine(DateTime.Now.ToString("yyyy-MM-dd hh:mm:ss"))
+            sExMsg.AppendLine(DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss"))
             sExMsg.AppendLine("Please email this file to support@vendor.example")
             sExMsg.AppendLine("along with a description of what you were doing")
             sExMsg.AppendLine("--------------------------------------------")
@@ -311,6 +312,7 @@ ErrHandler:
             sTmp = sr.ReadLine
             If (sTmp.Trim <> "") Then loColl.Add(sTmp)
         End While
+        sr.Close()
         Return loColl
     End Function
 

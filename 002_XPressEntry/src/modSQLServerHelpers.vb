@@ -10,16 +10,16 @@ Module modSQLServerHelpers
 
         'if OFFSET, for now just remove
         If sTmp.Contains("offset") Then
-            sSqliteQuery = System.Text.RegularExpressions.Regex.Replace(sSqliteQuery, "\bOFFSET\s+\d{1,4}\s*", "", Text.RegularExpressions.RegexOptions.IgnoreCase Or Text.RegularExpressions.RegexOptions.ExplicitCapture)
+            sSqliteQuery = System.Text.RegularExpressions.Regex.Replace(sSqliteQuery, "\bOFFSET\s+\d{1,6}\s*", "", Text.RegularExpressions.RegexOptions.IgnoreCase Or Text.RegularExpressions.RegexOptions.ExplicitCapture)
             sTmp = sSqliteQuery.ToLower()
         End If
 
         'replace "LIMIT x" with "SELECT TOP x"
         If sTmp.Contains("limit") Then
-            sSqliteQuery = System.Text.RegularExpressions.Regex.Replace(sSqliteQuery, "SELECT (?<AFTERSELECT>[^()]+ FROM [^()]+) LIMIT\s+(?<LIMIT>\d{1,4})", "SELECT TOP ${LIMIT} ${AFTERSELECT}", Text.RegularExpressions.RegexOptions.IgnoreCase Or Text.RegularExpressions.RegexOptions.ExplicitCapture)
+            sSqliteQuery = System.Text.RegularExpressions.Regex.Replace(sSqliteQuery, "SELECT (?<AFTERSELECT>[^()]+ FROM [^()]+) LIMIT\s+(?<LIMIT>\d{1,6})", "SELECT TOP ${LIMIT} ${AFTERSELECT}", Text.RegularExpressions.RegexOptions.IgnoreCase Or Text.RegularExpressions.RegexOptions.ExplicitCapture)
             sTmp = sSqliteQuery.ToLower()
-            If System.Text.RegularExpressions.Regex.IsMatch(sTmp, "limit\s+\d{1,4}\s*$") AndAlso Not System.Text.RegularExpressions.Regex.IsMatch(sTmp, "^select\s+top\s+\d{1,4}") Then
-                sSqliteQuery = System.Text.RegularExpressions.Regex.Replace(sSqliteQuery, "SELECT\s+(?<AFTERSELECT>.+)\s+LIMIT\s+(?<LIMIT>\d{1,4})\s*$", "SELECT TOP ${LIMIT} ${AFTERSELECT}", Text.RegularExpressions.RegexOptions.IgnoreCase Or Text.RegularExpressions.RegexOptions.ExplicitCapture).Replace(sSqliteQuery, "").Replace(sSqliteQuery, "")
+            If System.Text.RegularExpressions.Regex.IsMatch(sTmp, "limit\s+\d{1,6}\s*$") AndAlso Not System.Text.RegularExpressions.Regex.IsMatch(sTmp, "^select\s+top\s+\d{1,6}") Then
+                sSqliteQuery = System.Text.RegularExpressions.Regex.Replace(sSqliteQuery, "SELECT\s+(?<AFTERSELECT>.+)\s+LIMIT\s+(?<LIMIT>\d{1,6})\s*$", "SELECT TOP ${LIMIT} ${AFTERSELECT}", Text.RegularExpressions.RegexOptions.IgnoreCase Or Text.RegularExpressions.RegexOptions.ExplicitCapture)
                 sTmp = sSqliteQuery.ToLower()
             End If
         End If
@@ -43,9 +43,9 @@ Module modSQLServerHelpers
             sTmp = sSqliteQuery.ToLower()
         End If
 
-        If sTmp.Contains("localtime") Then
-            'replace "datetime('now')" with "GETDATE()"
-            sSqliteQuery = System.Text.RegularExpressions.Regex.Replace(sSqliteQuery, "\bdatetime\s*\(\s*'now'\)", "GETDATE()", Text.RegularExpressions.RegexOptions.IgnoreCase Or Text.RegularExpressions.RegexOptions.ExplicitCapture)
+        If sTmp.Contains("'now'") Then
+            'replace "datetime('now')" and "datetime('now', 'localtime')" with "GETDATE()"
+            sSqliteQuery = System.Text.RegularExpressions.Regex.Replace(sSqliteQuery, "\bdatetime\s*\(\s*'now'\s*(,\s*'localtime'\s*)?\)", "GETDATE()", Text.RegularExpressions.RegexOptions.IgnoreCase Or Text.RegularExpressions.RegexOptions.ExplicitCapture)
             sTmp = sSqliteQuery.ToLower()
         End If
 

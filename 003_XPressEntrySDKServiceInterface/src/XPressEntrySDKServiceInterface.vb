@@ -105,6 +105,7 @@ Public Class XPressEntrySDKServiceInterface
     Private Sub CreateTimer()
         If tmrServiceStatus IsNot Nothing Then
             tmrServiceStatus.Change(Timeout.Infinite, Timeout.Infinite)
+            tmrServiceStatus.Dispose()
         End If
         tmrServiceStatus = New Threading.Timer(AddressOf Me.Timerhandler, Nothing, m_iConnectionInterval, m_iConnectionInterval)
     End Sub
@@ -176,7 +177,7 @@ Public Class XPressEntrySDKServiceInterface
     End Sub
 
     Private Function XPressEntrySDKInstance() As IXPressEntrySDK
-        If _XPressEntrySDKClient IsNot Nothing AndAlso _XPressEntrySDKClient.State = CommunicationState.Faulted Then
+        If _XPressEntrySDKClient IsNot Nothing AndAlso (_XPressEntrySDKClient.State = CommunicationState.Faulted OrElse _XPressEntrySDKClient.State = CommunicationState.Closed) Then
             _XPressEntrySDKClient.Abort()
             _XPressEntrySDKClient.Close()
             _XPressEntrySDKClient = Nothing
@@ -249,9 +250,8 @@ Public Class XPressEntrySDKServiceInterface
                     tmrServiceStatus = Nothing
                 End If
 
-                _XPressEntrySDKClient.UnsubscribeClient()
-
                 Try
+                    _XPressEntrySDKClient.UnsubscribeClient()
                     _XPressEntrySDKClient.Close()
                 Catch oTimeout As TimeoutException
                     Console.WriteLine(oTimeout.Message)
