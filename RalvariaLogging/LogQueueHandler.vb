@@ -33,7 +33,7 @@ Public Module Logging
         Private Shared m_sDataPathForLogFiles As String = ""
         Private Shared logQueue As New ConcurrentQueue(Of LogEntry)
         Private Shared tmr_logQueue As System.Threading.Timer = Nothing
-        Private Shared ds_ServerLogInsert As DbCommand = Nothing
+        Private Shared cmd_ServerLogInsert As DbCommand = Nothing
 
         ''' <summary>
         ''' Read and written only under SyncLock tmr_logQueue. Every exit from
@@ -188,32 +188,32 @@ Public Module Logging
             Try
                 ' Built once and reused by every later batch. Connection and Transaction are
                 ' reassigned on each call because every batch opens a new connection.
-                If ds_ServerLogInsert Is Nothing Then
-                    ds_ServerLogInsert = m_db.NewDbCommand("INSERT INTO server_logs (source,type,data,acknowledged,updated_at,created_at) VALUES(@source,@type,@data,@acknowledged,@updated_at,@created_at)", conn)
-                    ds_ServerLogInsert.Parameters.Add(m_db.NewDbParameter("source", DbType.Int32, Nothing))
-                    ds_ServerLogInsert.Parameters.Add(m_db.NewDbParameter("type", DbType.Int32, Nothing))
-                    ds_ServerLogInsert.Parameters.Add(m_db.NewDbParameter("data", DbType.String, Nothing))
-                    ds_ServerLogInsert.Parameters.Add(m_db.NewDbParameter("acknowledged", DbType.Boolean, Nothing))
-                    ds_ServerLogInsert.Parameters.Add(m_db.NewDbParameter("updated_at", DbType.DateTime, Nothing))
-                    ds_ServerLogInsert.Parameters.Add(m_db.NewDbParameter("created_at", DbType.DateTime, Nothing))
+                If cmd_ServerLogInsert Is Nothing Then
+                    cmd_ServerLogInsert = m_db.NewDbCommand("INSERT INTO server_logs (source,type,data,acknowledged,updated_at,created_at) VALUES(@source,@type,@data,@acknowledged,@updated_at,@created_at)", conn)
+                    cmd_ServerLogInsert.Parameters.Add(m_db.NewDbParameter("source", DbType.Int32, Nothing))
+                    cmd_ServerLogInsert.Parameters.Add(m_db.NewDbParameter("type", DbType.Int32, Nothing))
+                    cmd_ServerLogInsert.Parameters.Add(m_db.NewDbParameter("data", DbType.String, Nothing))
+                    cmd_ServerLogInsert.Parameters.Add(m_db.NewDbParameter("acknowledged", DbType.Boolean, Nothing))
+                    cmd_ServerLogInsert.Parameters.Add(m_db.NewDbParameter("updated_at", DbType.DateTime, Nothing))
+                    cmd_ServerLogInsert.Parameters.Add(m_db.NewDbParameter("created_at", DbType.DateTime, Nothing))
 
                 End If
-                ds_ServerLogInsert.Connection = conn
-                ds_ServerLogInsert.Transaction = trans
-                ds_ServerLogInsert.Parameters("source").Value = le.iSource
-                ds_ServerLogInsert.Parameters("type").Value = le.iType
-                ds_ServerLogInsert.Parameters("data").Value = le.sMsg
+                cmd_ServerLogInsert.Connection = conn
+                cmd_ServerLogInsert.Transaction = trans
+                cmd_ServerLogInsert.Parameters("source").Value = le.iSource
+                cmd_ServerLogInsert.Parameters("type").Value = le.iType
+                cmd_ServerLogInsert.Parameters("data").Value = le.sMsg
                 ' Errors are stored unacknowledged; warnings and info are stored already
                 ' acknowledged.
                 If le.iType = LOG_TYPE.ERROR Then
-                    ds_ServerLogInsert.Parameters("acknowledged").Value = False
+                    cmd_ServerLogInsert.Parameters("acknowledged").Value = False
                 Else
-                    ds_ServerLogInsert.Parameters("acknowledged").Value = True
+                    cmd_ServerLogInsert.Parameters("acknowledged").Value = True
                 End If
-                ds_ServerLogInsert.Parameters("updated_at").Value = le.updated_at
-                ds_ServerLogInsert.Parameters("created_at").Value = le.created_at
+                cmd_ServerLogInsert.Parameters("updated_at").Value = le.updated_at
+                cmd_ServerLogInsert.Parameters("created_at").Value = le.created_at
 
-                ds_ServerLogInsert.ExecuteNonQuery()
+                cmd_ServerLogInsert.ExecuteNonQuery()
                 ' Runs on the same connection and transaction as the insert just made.
                 le.iID = m_db.ExecuteScalarQuery(m_db.SQL_LAST_INSERTED_IDENTITY(), "", conn, trans, "")
                 bRet = True

@@ -56,7 +56,7 @@ Public Class cXPEUserAuthentication
                 End If
             End If
 
-            Dim UserrRole As LoggedInUserRoleData
+            Dim UserRole As LoggedInUserRoleData
             If lstFailedAuths.ContainsKey(userName) AndAlso Not lstFailedAuths(userName).StillValid() Then
                 Dim fau As AuthenticatedUser = Nothing 'the failed attempts are old, start counting again
                 lstFailedAuths.TryRemove(userName, fau)
@@ -77,10 +77,10 @@ Public Class cXPEUserAuthentication
                     lstFailedAuths.TryRemove(userName, fau)
                 End If
             ElseIf Not bKnowPassAlready AndAlso Not bTooManyAttempts Then
-                UserrRole = m_db.GetXpressEntryLoginInfo(userName, password)
-                If (UserrRole Is Nothing OrElse (Not UserrRole.can_login_guard_app AndAlso
-                                                 Not UserrRole.can_edit_records AndAlso
-                                                 Not UserrRole.is_admin)) Then
+                UserRole = m_db.GetXpressEntryLoginInfo(userName, password)
+                If (UserRole Is Nothing OrElse (Not UserRole.can_login_guard_app AndAlso
+                                                 Not UserRole.can_edit_records AndAlso
+                                                 Not UserRole.is_admin)) Then
                     bGoodPass = False 'were failing auth
                     If Not lstFailedAuths.ContainsKey(userName) Then 'new failed authicated user
                         lstFailedAuths(userName) = New AuthenticatedUser(userName, password, Nothing, m_tsTimeForLoginsToBeCached)
@@ -93,7 +93,7 @@ Public Class cXPEUserAuthentication
 
                     If Not lstGoodAuths.ContainsKey(userName) Then 'see if this is a new login.
                         'if not add them in
-                        lstGoodAuths(userName) = New AuthenticatedUser(userName, password, UserrRole, m_tsTimeForLoginsToBeCached)
+                        lstGoodAuths(userName) = New AuthenticatedUser(userName, password, UserRole, m_tsTimeForLoginsToBeCached)
                     Else
                         'otherwise let them refresh their tokens
                         lstGoodAuths(userName).UpdateAccessTime()
@@ -229,8 +229,8 @@ Public Class cDbXPressEntry
         Dim sout As String
 
         Dim sha1CryptoGod As New clsSHA1
-        Dim microsecond As Single = TimeOfDay.Second
-        Dim sNow As String = Now.ToString("yyyy-MM-dd HH:mm:ss.FFF") & " " & microsecond & " s"
+        Dim seconds As Single = TimeOfDay.Second
+        Dim sNow As String = Now.ToString("yyyy-MM-dd HH:mm:ss.FFF") & " " & seconds & " s"
         sout = "--" & sNow & "--" & sLogin & "--"
         Return (sha1CryptoGod.CalcHashSHA1(sout))
     End Function

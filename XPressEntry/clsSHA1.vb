@@ -358,7 +358,7 @@ Public Class clsSHA1
         Dim count As Integer
 
 
-        On Error GoTo Error_Renamed
+        On Error GoTo ErrHandler
 
         strHex = strHex.Replace(" ", "").Replace(vbCrLf, "")
 
@@ -372,7 +372,7 @@ Public Class clsSHA1
             binary(count) = Convert.ToByte(Mid(strHex, count * 2 + 1, 2), 16)
         Next
 
-Error_Renamed:
+ErrHandler:
         Return binary
 
     End Function

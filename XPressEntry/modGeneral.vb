@@ -107,13 +107,13 @@ Public Module modGeneral
     End Function
 
     Public Function GetApplicationExecutablePath() As String
-        Static sApplicationExcutablePath As String = ""
-        If sApplicationExcutablePath = "" Then
-            sApplicationExcutablePath = _
+        Static sApplicationExecutablePath As String = ""
+        If sApplicationExecutablePath = "" Then
+            sApplicationExecutablePath = _
                 IO.Path.GetDirectoryName( _
                     System.Reflection.Assembly.GetExecutingAssembly.Location).ToString + "\".Replace("\\", "\").Replace("file:\", "")
         End If
-        Return sApplicationExcutablePath
+        Return sApplicationExecutablePath
     End Function
 
     Public Function GetAndCreateAppDataPath(Optional allUsers As Boolean = True) As String

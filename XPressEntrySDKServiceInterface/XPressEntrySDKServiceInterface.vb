@@ -20,7 +20,7 @@ Public Class XPressEntrySDKServiceInterface
     Private _username As String = ""
     Private _password As String = ""
     Private _validateCertificate As Boolean = False
-    Private _certificateIdentitiy As String = "XPressEntryService"
+    Private _certificateIdentity As String = "XPressEntryService"
     Private m_bSubscribed As Boolean = False
     Property ConnectionInterval() As Integer
         Get
@@ -88,7 +88,7 @@ Public Class XPressEntrySDKServiceInterface
         m_sClientName = sClientName
         _username = sUsername
         _password = sPassword
-        _certificateIdentitiy = sCertificateIdentity
+        _certificateIdentity = sCertificateIdentity
         _validateCertificate = bValidateServiceCert
 
         If String.IsNullOrEmpty(_username) Then
@@ -148,8 +148,8 @@ Public Class XPressEntrySDKServiceInterface
            _username <> sUsername OrElse
            _password <> sPassword OrElse
            bValidate <> _validateCertificate OrElse
-           sCertID <> _certificateIdentitiy Then
-            _certificateIdentitiy = sCertID
+           sCertID <> _certificateIdentity Then
+            _certificateIdentity = sCertID
             _validateCertificate = bValidate
             m_sServiceHostName = sHostName
             _username = sUsername
@@ -204,7 +204,7 @@ Public Class XPressEntrySDKServiceInterface
 
             If Not _validateCertificate Then
                 oGeneralEndPoint = New EndpointAddress(New Uri("net.tcp://" & m_sServiceHostName & ":29999/xpress_entry_sdk"),
-                                                       EndpointIdentity.CreateDnsIdentity(_certificateIdentitiy), New AddressHeader() {})
+                                                       EndpointIdentity.CreateDnsIdentity(_certificateIdentity), New AddressHeader() {})
             Else
                 oGeneralEndPoint = New EndpointAddress("net.tcp://" & m_sServiceHostName & ":29999/xpress_entry_sdk")
             End If
