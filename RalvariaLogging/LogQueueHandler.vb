@@ -99,10 +99,9 @@ Public Module Logging
             'to the queue resulting in just a max of one message processed, rather than building
             'up a batch and processing a batch. This way we should always be able to realistically
             'empty the queue after processing no matter how fast messages are added to the queue.
-            Dim iCount = 0
             ' This snapshot of the count bounds the batch, so entries queued during this run
             ' wait for the next tick.
-            iCount = logQueue.Count
+            Dim iCount = logQueue.Count
 
             If iCount = 0 Then
                 SyncLock tmr_logQueue
@@ -111,9 +110,7 @@ Public Module Logging
                 Exit Sub
             End If
             Try
-                Dim sConnString = ""
-
-                conn = m_db.CreateDbConnection(sConnString)
+                conn = m_db.CreateDbConnection("")
                 conn.Open()
                 trans = conn.BeginTransaction()
 
@@ -218,19 +215,11 @@ Public Module Logging
                 le.iID = m_db.ExecuteScalarQuery(m_db.SQL_LAST_INSERTED_IDENTITY(), "", conn, trans, "")
                 bRet = True
             Catch ex As Exception
-
-                Dim sTmpErr As String = ""
-                Dim sTmpDir As String = ""
-                Dim sTmpFile As String = ""
-                Dim boolDebugPrint As Boolean = True
-                Dim bAddDirDepth As Boolean = True
-                Dim sDateForm = "yyyy_MM_dd"
-
                 Dim sMsg As String = "Error adding to log file:" + ex.Message.ToString + vbCrLf + LogEntry.GetLogSourceName(le.iSource) + " " + LogEntry.GetLogTypeName(le.iType) + vbCrLf + le.sMsg
                 ' AddToFileLog rethrows its own failures. A failed file write therefore
                 ' escapes this Catch and reaches the caller's Catch, which ends the batch
                 ' with the entry still at the head of the queue.
-                AddToFileLog(sMsg, sTmpFile, sTmpDir, sTmpErr, boolDebugPrint, bAddDirDepth, sDateForm)
+                AddToFileLog(sMsg)
                 bRet = False
             End Try
             Return bRet

@@ -100,7 +100,7 @@ Public Class EventInfo
         End If
         sDisplay.Append("Reader " & sReader)
         If bUserDetails Then
-            sDisplay.Append(" Badge " & sBadgeNo & " User ID: " & CStr(iUserID))
+            sDisplay.Append(" Badge " & sBadgeNo & " User ID: " & iUserID)
         End If
         Return sDisplay.ToString
     End Function

@@ -223,8 +223,7 @@ Public Module modGeneral
         If data.Length = 0 Then Return Nothing
         mm.Write(data, 0, data.Length)
         mm.Position = 0
-        Dim d = binfor.Deserialize(mm)
-        Return d
+        Return binfor.Deserialize(mm)
     End Function
 
     Public Function SerializeDatatoB64(ByVal m_data As Object) As String
