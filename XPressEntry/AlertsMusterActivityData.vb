@@ -21,10 +21,10 @@ Public Class AlertsMusterActivityData
     End Sub
 
     Public Overrides Sub Fill(ByVal dr As DataRow)
-        id = NullToInteger(dr("id"), -1)
-        alert_id = NullToInteger(dr("alert_id"), -1)
-        muster_activity_id = NullToInteger(dr("muster_activity_id"), -1)
-        user_id = NullToInteger(dr("user_id"), -1)
+        id = NullToInteger(dr("id"), INVALID_ID)
+        alert_id = NullToInteger(dr("alert_id"), INVALID_ID)
+        muster_activity_id = NullToInteger(dr("muster_activity_id"), INVALID_ID)
+        user_id = NullToInteger(dr("user_id"), INVALID_ID)
     End Sub
 
 End Class

@@ -16,19 +16,19 @@ Public Class BadgeActivityData
 
     Public Overrides Sub Fill(drAct As DataRow)
         MyBase.Fill(drAct)
-        door_id = NullToInteger(drAct("door_id"), -1)
+        door_id = NullToInteger(drAct("door_id"), INVALID_ID)
         entry_granted = CBool(drAct("entry_granted"))
-        badge_id = NullToInteger(drAct("badge_id"), -1)
+        badge_id = NullToInteger(drAct("badge_id"), INVALID_ID)
         badge_no = NullToString(drAct("badge_no"), "")
         notes = NullToString(drAct("notes"), "")
         full_text = NullToString(drAct("full_text"), "")
         external_data = NullToString(drAct("external_data"), "")
         external_id = NullToString(drAct("external_id"), "")
-        reader_id = NullToInt(drAct("reader_id"), -1)
+        reader_id = NullToInt(drAct("reader_id"), INVALID_ID)
         timestamp = NullToDate(drAct("timestamp"))
-        user_id = NullToInt(drAct("user_id"), -1)
-        zone_end_id = NullToInt(drAct("zone_end_id"), -1)
-        zone_start_id = NullToInt(drAct("zone_start_id"), -1)
+        user_id = NullToInt(drAct("user_id"), INVALID_ID)
+        zone_end_id = NullToInt(drAct("zone_end_id"), INVALID_ID)
+        zone_start_id = NullToInt(drAct("zone_start_id"), INVALID_ID)
     End Sub
 
 End Class

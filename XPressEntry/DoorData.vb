@@ -29,10 +29,10 @@ Public Class DoorData
         access_direction = NullToBoolean(drAct("access_direction"))
         ' A null zone or reader column becomes -1, so test for -1, not zero, to detect an unset
         ' link.
-        zone_1_id = NullToInt(drAct("zone_1_id"), -1)
-        zone_2_id = NullToInt(drAct("zone_2_id"), -1)
-        external_entry_reader_id = NullToInt(drAct("external_entry_reader_id"), -1)
-        external_exit_reader_id = NullToInt(drAct("external_exit_reader_id"), -1)
+        zone_1_id = NullToInt(drAct("zone_1_id"), INVALID_ID)
+        zone_2_id = NullToInt(drAct("zone_2_id"), INVALID_ID)
+        external_entry_reader_id = NullToInt(drAct("external_entry_reader_id"), INVALID_ID)
+        external_exit_reader_id = NullToInt(drAct("external_exit_reader_id"), INVALID_ID)
         MyBase.Fill(drAct)
     End Sub
 

@@ -44,7 +44,7 @@ Public Class EventData
     ''' </summary>
     Public Overrides Sub Fill(dr As DataRow)
         MyBase.Fill(dr)
-        parent_id = NullToInteger(dr("parent_id"), -1)
+        parent_id = NullToInteger(dr("parent_id"), INVALID_ID)
         name = NullToString(dr("name"), "")
         description = NullToString(dr("description"), "")
         end_time = NullToDate(dr("end_time"))

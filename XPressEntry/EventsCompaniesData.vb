@@ -21,8 +21,8 @@ Public Class EventsCompaniesData
     Public Overrides Sub Fill(dr As DataRow)
         MyBase.Fill(dr)
 
-        event_id = NullToInteger(dr("event_id"), -1)
-        company_id = NullToInteger(dr("company_id"), -1)
+        event_id = NullToInteger(dr("event_id"), INVALID_ID)
+        company_id = NullToInteger(dr("company_id"), INVALID_ID)
     End Sub
 
 

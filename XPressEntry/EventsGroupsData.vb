@@ -22,8 +22,8 @@ Public Class EventsGroupsData
     Public Overrides Sub Fill(dr As DataRow)
         MyBase.Fill(dr)
 
-        event_id = NullToInteger(dr("event_id"), -1)
-        group_id = NullToInteger(dr("group_id"), -1)
+        event_id = NullToInteger(dr("event_id"), INVALID_ID)
+        group_id = NullToInteger(dr("group_id"), INVALID_ID)
     End Sub
 
 

@@ -21,8 +21,8 @@ Public Class EventsUsersData
     Public Overrides Sub Fill(dr As DataRow)
         MyBase.Fill(dr)
 
-        event_id = NullToInteger(dr("event_id"), -1)
-        user_id = NullToInteger(dr("user_id"), -1)
+        event_id = NullToInteger(dr("event_id"), INVALID_ID)
+        user_id = NullToInteger(dr("user_id"), INVALID_ID)
     End Sub
 
 

@@ -22,8 +22,8 @@ Public Class EventsZonesData
     ''' </summary>
     Public Overrides Sub Fill(dr As DataRow)
 
-        event_id = NullToInteger(dr("event_id"), -1)
-        zone_id = NullToInteger(dr("zone_id"), -1)
+        event_id = NullToInteger(dr("event_id"), INVALID_ID)
+        zone_id = NullToInteger(dr("zone_id"), INVALID_ID)
     End Sub
 
 

@@ -26,7 +26,7 @@ Public Class FingerprintData
     ''' unchanged.
     ''' </summary>
     Public Overrides Sub Fill(dr As DataRow)
-        user_id = NullToInteger(dr("user_id"), -1)
+        user_id = NullToInteger(dr("user_id"), INVALID_ID)
         external_data_2 = NullToString(dr("external_data_2"), "")
         finger = NullToInteger(dr("finger"), -1)
 

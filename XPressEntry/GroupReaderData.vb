@@ -23,8 +23,8 @@ Public Class GroupReaderData
     Public Overrides Sub Fill(dr As DataRow)
         MyBase.Fill(dr)
 
-        group_id = NullToInteger(dr("group_id"), -1)
-        reader_id = NullToInteger(dr("reader_id"), -1)
-        timezone_id = NullToInteger(dr("timezone_id"), -1)
+        group_id = NullToInteger(dr("group_id"), INVALID_ID)
+        reader_id = NullToInteger(dr("reader_id"), INVALID_ID)
+        timezone_id = NullToInteger(dr("timezone_id"), INVALID_ID)
     End Sub
 End Class

@@ -21,8 +21,8 @@ Public Class GroupUserData
     Public Overrides Sub Fill(dr As DataRow)
         MyBase.Fill(dr)
 
-        group_id = NullToInteger(dr("group_id"), -1)
-        user_id = NullToInteger(dr("user_id"), -1)
+        group_id = NullToInteger(dr("group_id"), INVALID_ID)
+        user_id = NullToInteger(dr("user_id"), INVALID_ID)
     End Sub
 
 

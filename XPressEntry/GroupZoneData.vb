@@ -21,8 +21,8 @@ Public Class GroupZoneData
     Public Overrides Sub Fill(dr As DataRow)
         MyBase.Fill(dr)
 
-        group_id = NullToInteger(dr("group_id"), -1)
-        zone_id = NullToInteger(dr("zone_id"), -1)
+        group_id = NullToInteger(dr("group_id"), INVALID_ID)
+        zone_id = NullToInteger(dr("zone_id"), INVALID_ID)
     End Sub
 
 

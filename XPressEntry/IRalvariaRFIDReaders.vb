@@ -26,5 +26,5 @@ Public Interface IRalvariaRFIDReaders
     Sub RFID_NotifyReaderActuateRelay(ByVal bOpenGate As Boolean, ByVal iReaderID As Integer, ByVal iAntennaId As Integer, ByVal iSeconds As Integer)
 
     <OperationContract()>
-    Sub RFID_UpdateOrCreateReaderThreadsFromDatabase(Optional ByVal iReaderID As Integer = -1)
+    Sub RFID_UpdateOrCreateReaderThreadsFromDatabase(Optional ByVal iReaderID As Integer = INVALID_ID)
 End Interface

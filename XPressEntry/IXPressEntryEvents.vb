@@ -41,6 +41,6 @@ Public Interface IXPressEntryEvents
     Function ListSpecificEventActivities(ByVal lst As List(Of Integer), ByRef sErr As String) As DataTable
 
     <OperationContract(Name:="EventsGetUsers")>
-    Function GetUsers(ByVal iLimit As Integer, ByVal iOffset As Integer, Optional ByVal iID As Integer = -1, Optional ByRef sErr As String = "", Optional ByVal GetCheckedInUsers As Boolean = True) As List(Of UserData)
+    Function GetUsers(ByVal iLimit As Integer, ByVal iOffset As Integer, Optional ByVal iID As Integer = INVALID_ID, Optional ByRef sErr As String = "", Optional ByVal GetCheckedInUsers As Boolean = True) As List(Of UserData)
 
 End Interface

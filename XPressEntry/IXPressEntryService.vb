@@ -19,7 +19,7 @@ Public Interface IXPressEntryService
     Function IsBadgeNumberInUse(ByVal sBadge As String, ByVal sUserID As String, ByRef sErr As String) As Boolean
 
     <OperationContract()>
-    Function SaveOrUpdateBadge(bd As BadgeData, Optional ByRef sErr As String = "", Optional bDeleteBadge As Boolean = False, Optional ByRef iBadgeId As Integer = -1) As Boolean
+    Function SaveOrUpdateBadge(bd As BadgeData, Optional ByRef sErr As String = "", Optional bDeleteBadge As Boolean = False, Optional ByRef iBadgeId As Integer = INVALID_ID) As Boolean
     <OperationContract()>
     Function DeleteBadge(iID As Integer, Optional ByRef sErr As String = "") As Boolean
     <OperationContract()>
@@ -46,7 +46,7 @@ Public Interface IXPressEntryService
     <OperationContract()>
     Function GetAlerts(iLimit As Integer, iOffset As Integer, Optional ByRef sErr As String = "") As List(Of AlertData)
     <OperationContract()>
-    Function UpdateAlerts(Optional bAcknowledge As Boolean = True, Optional iID As Integer = -1) As Boolean
+    Function UpdateAlerts(Optional bAcknowledge As Boolean = True, Optional iID As Integer = INVALID_ID) As Boolean
 
 
     <OperationContract()>
@@ -202,7 +202,7 @@ Public Interface IcDb
                Optional ByRef trans As DbTransaction = Nothing, _
                Optional ByRef sErr As String = "", _
                Optional bCloseConn As Boolean = True, _
-               Optional ByRef iLastInsertedID As Integer = -1) As Boolean
+               Optional ByRef iLastInsertedID As Integer = INVALID_ID) As Boolean
 
     <OperationContract()>
     Function NoSingleQuote(sValue As String) As String

@@ -22,7 +22,7 @@ Public Class LoggedInUserRoleData
     ''' This record does not inherit BaseData and reads only these permission columns.
     ''' </summary>
     Public Sub New(drPermissions As DataRow)
-        user_id = CStr(NullToInt(drPermissions("user_id"), -1))
+        user_id = CStr(NullToInt(drPermissions("user_id"), INVALID_ID))
         name = NullToString(drPermissions("name"), "")
         is_admin = NullToBoolean(drPermissions("is_admin"))
         can_edit_records = NullToBoolean(drPermissions("can_edit_records"))

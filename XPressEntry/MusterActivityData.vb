@@ -26,18 +26,18 @@ Public Class MusterActivityData
         MyBase.Fill(drAct)
         ' Every muster row loads as granted. This value is assigned here, not read from the row.
         entry_granted = True
-        muster_id = NullToInt(drAct("muster_id"), -1)
-        reader_id = NullToInt(drAct("reader_id"), -1)
-        zone_start_id = NullToInt(drAct("zone_start_id"), -1)
-        zone_end_id = NullToInt(drAct("zone_end_id"), -1)
+        muster_id = NullToInt(drAct("muster_id"), INVALID_ID)
+        reader_id = NullToInt(drAct("reader_id"), INVALID_ID)
+        zone_start_id = NullToInt(drAct("zone_start_id"), INVALID_ID)
+        zone_end_id = NullToInt(drAct("zone_end_id"), INVALID_ID)
         badge_no = NullToString(drAct("badge_no"), "")
         status = NullToString(drAct("status"), "")
-        user_id = NullToInt(drAct("user_id"), -1)
+        user_id = NullToInt(drAct("user_id"), INVALID_ID)
         user_name = NullToString(drAct("user_name"), "")
         timestamp = NullToDate(drAct("timestamp"))
         ' id is set after MyBase.Fill, so this value from the row replaces whatever the base
         ' assigned.
-        id = NullToInteger(drAct("id"), -1)
+        id = NullToInteger(drAct("id"), INVALID_ID)
     End Sub
 
 

@@ -21,10 +21,10 @@ Public Class MusterSiteData
     ''' loaded from the row.
     ''' </summary>
     Public Overrides Sub Fill(dr As DataRow)
-        id = NullToInteger(dr("id"), -1)
+        id = NullToInteger(dr("id"), INVALID_ID)
         name = NullToString(dr("name"), "")
         zone_list = NullToString(dr("zone_list"), "")
-        zone_end_id = NullToInteger(dr("zone_end_id"), -1)
+        zone_end_id = NullToInteger(dr("zone_end_id"), INVALID_ID)
     End Sub
 
 

@@ -25,7 +25,7 @@ Public Class TimezoneIntervalData
 
     Overrides Sub Fill(ByVal dr As DataRow)
         MyBase.Fill(dr)
-        timezone_id = NullToInteger(dr.Item("timezone_id"), -1)
+        timezone_id = NullToInteger(dr.Item("timezone_id"), INVALID_ID)
         ' CDate parses the text with the current culture; a null column becomes an empty string,
         ' which CDate cannot parse, so both columns must be set.
         start_time = CDate(NullToString(dr.Item("start_time"), ""))

@@ -23,7 +23,7 @@ Public Class UserLastZoneData
 
     Overrides Sub Fill(ByVal dr As DataRow)
         MyBase.Fill(dr)
-        current_zone_id = NullToInteger(dr.Item("current_zone_id"), -1)
+        current_zone_id = NullToInteger(dr.Item("current_zone_id"), INVALID_ID)
         zone_updated_at = NullToDate(dr.Item("zone_updated_at"))
         current_zone_timestamp = NullToDate(dr.Item("current_zone_timestamp"))
         last_seen_timestamp = NullToDate(dr.Item("last_seen_timestamp"))

@@ -25,11 +25,11 @@ Public Class VerifyActivityData
         MyBase.Fill(drAct)
 
         badge_no = NullToString(drAct.Item("badge_no"), "")
-        reader_id = NullToInt(drAct.Item("reader_id"), -1)
-        user_id = NullToInt(drAct.Item("user_id"), -1)
+        reader_id = NullToInt(drAct.Item("reader_id"), INVALID_ID)
+        user_id = NullToInt(drAct.Item("user_id"), INVALID_ID)
         ' Cast without a null default, so entry_granted must not be null in the row.
         entry_granted = CType(drAct.Item("entry_granted"), Boolean)
-        zone_id = NullToInt(drAct.Item("zone_id"), -1)
+        zone_id = NullToInt(drAct.Item("zone_id"), INVALID_ID)
         ' With a single zone column, start and end zone are always equal after Fill.
         zone_start_id = zone_id
         zone_end_id = zone_id

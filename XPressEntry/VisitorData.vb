@@ -43,7 +43,7 @@ Public Class VisitorData
         last_name = NullToString(drAct.Item("last_name"), "")
         mi = NullToString(drAct.Item("mi"), "")
         employee_no = NullToString(drAct.Item("employee_no"), "")
-        company_id = NullToInteger(drAct.Item("company_id"), -1)
+        company_id = NullToInteger(drAct.Item("company_id"), INVALID_ID)
         address_zip = NullToString(drAct.Item("address_zip"), "")
         state = NullToString(drAct.Item("state"), "")
         address_city = NullToString(drAct.Item("address_city"), "")

@@ -44,7 +44,7 @@ Public Class BaseData
     ''' and an empty string for text.
     ''' </summary>
     Public Overridable Sub Fill(dr As DataRow)
-        id = NullToInteger(dr.Item("id"), -1)
+        id = NullToInteger(dr.Item("id"), INVALID_ID)
         external_id = NullToString(dr.Item("external_id"), "")
         external_data = NullToString(dr.Item("external_data"), "")
     End Sub
@@ -93,8 +93,8 @@ Public Class BadgeData
     Public Overrides Sub Fill(dr As DataRow)
         MyBase.Fill(dr)
         badge_no = NullToString(dr.Item("badge_no"), "")
-        badge_type_id = NullToInteger(dr.Item("badge_type_id"), -1)
-        user_id = NullToInteger(dr.Item("user_id"), -1)
+        badge_type_id = NullToInteger(dr.Item("badge_type_id"), INVALID_ID)
+        user_id = NullToInteger(dr.Item("user_id"), INVALID_ID)
         ' A NULL date, or text that does not parse as a date, becomes 1970-01-01.
         activation_date = NullToDate(dr.Item("activation_date")) ' yyyy-MM-dd HH:mm:ss.ffftz
         expiration_date = NullToDate(dr.Item("expiration_date")) ' yyyy-MM-dd HH:mm:ss.ffftz
