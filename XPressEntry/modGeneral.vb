@@ -245,8 +245,8 @@ ErrHandler:
     End Function
 
 
-    Public Function NullToInt(ByVal vArg As Object, Optional ByVal bDefault As Integer = -1) As Integer
-        Return NullToInteger(vArg, bDefault)
+    Public Function NullToInt(ByVal vArg As Object, Optional ByVal iDefault As Integer = -1) As Integer
+        Return NullToInteger(vArg, iDefault)
     End Function
 
     Public Function NullToString(ByVal vArg As Object, Optional ByVal sDefault As String = "") As String
